@@ -631,7 +631,7 @@ Public Class TSMTP
                 RaiseEvent Progress(3, "Sending mail header...")
 
                 s = ""
-                If .ReplyTo.Address.Length > 0 Then
+                If Not .ReplyTo Is Nothing AndAlso .ReplyTo.Address.Length > 0 Then
                     ' Display names go out as RFC 2047 B-encoded UTF-8 words, and an empty name
                     ' falls back to the address's user part. Example: "Ann" becomes
                     ' "=?UTF-8?B?QW5u?=".
@@ -708,7 +708,7 @@ Public Class TSMTP
 
                 If .Receipt Then
                     ' With no receipt address set, read receipts go to the From address.
-                    If .ReceiptReceiver.Address.Trim.Length = 0 Then
+                    If .ReceiptReceiver Is Nothing OrElse .ReceiptReceiver.Address.Trim.Length = 0 Then
                         s = "Disposition-Notification-To: " & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(.From.DisplayName.Trim.Length < 1, .From.User, .From.DisplayName).ToString)) & "?=" & Chr(34) & " <" & .From.Address & ">" & Chr(13) & Chr(10)
                     Else
                         s = "Disposition-Notification-To: " & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(.ReceiptReceiver.DisplayName.Trim.Length < 1, .ReceiptReceiver.User, .ReceiptReceiver.DisplayName).ToString)) & "?=" & Chr(34) & " <" & .ReceiptReceiver.Address & ">" & Chr(13) & Chr(10)
