@@ -542,24 +542,24 @@ Public Class TSMTP
                 End If
             End If
 
-            ' A non-2xx reply to MAIL FROM triggers one full reconnect and re-login, then a retry.
-            ' n reaching 2 means the retry failed too, and the send is abandoned.
-            While True
-                With tmm
-                    ' Left counts characters, not UTF-8 bytes, so up to 1024 characters are kept
-                    ' before the notice is appended.
-                    .Body = Left(.Body, 1024)
+            With tmm
+                ' Left counts characters, not UTF-8 bytes, so up to 1024 characters are kept
+                ' before the notice is appended.
+                .Body = Left(.Body, 1024)
 
-                    If .IsBodyHtml Then
-                        .Body = .Body & "<br /><br />This message was sent by TALMELIX .NET SMTP Component: For developing the (E)SMTP based eMailing applications in .NET framework.<br /><a href=" & Chr(34) & "https://www.product.example/smtp-component/" & Chr(34) & ">Know More Detail</a>"
-                    Else
-                        .Body = .Body & vbCrLf & vbCrLf & "This message was sent by TALMELIX .NET SMTP Component: For developing the (E)SMTP based eMailing applications in .NET framework." & vbCrLf & "https://www.product.example/smtp-component/"
-                    End If
-                    ' em keeps the body after truncation and the notice, but before any cid:
-                    ' rewriting. Both exits write it back, so the caller's message never keeps the
-                    ' rewritten markup.
-                    em = .Body
+                If .IsBodyHtml Then
+                    .Body = .Body & "<br /><br />This message was sent by TALMELIX .NET SMTP Component: For developing the (E)SMTP based eMailing applications in .NET framework.<br /><a href=" & Chr(34) & "https://www.product.example/smtp-component/" & Chr(34) & ">Know More Detail</a>"
+                Else
+                    .Body = .Body & vbCrLf & vbCrLf & "This message was sent by TALMELIX .NET SMTP Component: For developing the (E)SMTP based eMailing applications in .NET framework." & vbCrLf & "https://www.product.example/smtp-component/"
+                End If
+                ' em keeps the body after truncation and the notice, but before any cid:
+                ' rewriting. Both exits write it back, so the caller's message never keeps the
+                ' rewritten markup.
+                em = .Body
 
+                ' A non-2xx reply to MAIL FROM triggers one full reconnect and re-login, then a retry.
+                ' n reaching 2 means the retry failed too, and the send is abandoned.
+                While True
                     RaiseEvent Progress(2, "Sending the envelope...")
                     SendData("MAIL FROM: <" & .Sender.Address & ">" & Chr(13) & Chr(10))
                     data = ReceiveData()
@@ -583,8 +583,8 @@ Public Class TSMTP
                         Exit While
                     End If
 
-                End With
-            End While
+                End While
+            End With
 
             With tmm
                 ' A single refused recipient aborts the whole message before DATA.
