@@ -187,7 +187,7 @@ Public Class SmtpTests
     <Fact>
     Public Sub AboutOpensTheProductPageOnOk()
         ' The box is answered with the Return key under the display that xvfb-run gives.
-        Dim record As String = Path.Combine(Path.GetDirectoryName(NewFile("explorer", "#!/bin/sh" & vbLf & "echo ""$*"" > ""$0.out""" & vbLf)), "explorer")
+        Dim record As String = NewFile("explorer", "#!/bin/sh" & vbLf & "echo ""$*"" > ""$0.out""" & vbLf)
         Process.Start("chmod", "+x " & record).WaitForExit()
         Environment.SetEnvironmentVariable("PATH", Path.GetDirectoryName(record) & ":" & Environment.GetEnvironmentVariable("PATH"))
         Using xdotool As Process = Process.Start("xdotool", "search --sync --name ^About key Return")

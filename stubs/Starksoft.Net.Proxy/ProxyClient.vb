@@ -21,33 +21,36 @@ Public Class ProxyClientFactory
     End Function
 
     Public Function CreateProxyClient(type As ProxyType, proxyHost As String, proxyPort As Integer, proxyUserName As String, proxyPassword As String) As IProxyClient
-        If type = ProxyType.Http Then
-            Return New HttpProxyClient(proxyHost, proxyPort, proxyUserName, proxyPassword)
-        End If
-        Return New Socks5ProxyClient(proxyHost, proxyPort, proxyUserName, proxyPassword)
+        Return New ProxyClient(type, proxyHost, proxyPort, proxyUserName, proxyPassword)
     End Function
 
 End Class
 
-Friend MustInherit Class ProxyClientBase
+Friend Class ProxyClient
     Implements IProxyClient
 
-    Protected ReadOnly ProxyHost As String
-    Protected ReadOnly ProxyPort As Integer
-    Protected ReadOnly ProxyUserName As String
-    Protected ReadOnly ProxyPassword As String
+    Private ReadOnly _type As ProxyType
+    Private ReadOnly _proxyHost As String
+    Private ReadOnly _proxyPort As Integer
+    Private ReadOnly _proxyUserName As String
+    Private ReadOnly _proxyPassword As String
 
-    Protected Sub New(proxyHost As String, proxyPort As Integer, proxyUserName As String, proxyPassword As String)
-        Me.ProxyHost = proxyHost
-        Me.ProxyPort = proxyPort
-        Me.ProxyUserName = proxyUserName
-        Me.ProxyPassword = proxyPassword
+    Public Sub New(type As ProxyType, proxyHost As String, proxyPort As Integer, proxyUserName As String, proxyPassword As String)
+        _type = type
+        _proxyHost = proxyHost
+        _proxyPort = proxyPort
+        _proxyUserName = proxyUserName
+        _proxyPassword = proxyPassword
     End Sub
 
     Public Function CreateConnection(destinationHost As String, destinationPort As Integer) As TcpClient Implements IProxyClient.CreateConnection
-        Dim client As New TcpClient(ProxyHost, ProxyPort)
+        Dim client As New TcpClient(_proxyHost, _proxyPort)
         Try
-            OpenTunnel(client.GetStream(), destinationHost, destinationPort)
+            If _type = ProxyType.Http Then
+                OpenHttpTunnel(client.GetStream(), destinationHost, destinationPort)
+            Else
+                OpenSocks5Tunnel(client.GetStream(), destinationHost, destinationPort)
+            End If
         Catch
             client.Close()
             Throw
@@ -55,12 +58,10 @@ Friend MustInherit Class ProxyClientBase
         Return client
     End Function
 
-    Protected MustOverride Sub OpenTunnel(stream As NetworkStream, destinationHost As String, destinationPort As Integer)
-
     ''' <summary>
     ''' Reads exactly count bytes, so nothing that follows the proxy's reply is consumed.
     ''' </summary>
-    Protected Shared Function ReadBytes(stream As Stream, count As Integer) As Byte()
+    Private Shared Function ReadBytes(stream As Stream, count As Integer) As Byte()
         Dim buffer(count - 1) As Byte
         Dim done As Integer = 0
         While done < count
@@ -71,18 +72,9 @@ Friend MustInherit Class ProxyClientBase
         Return buffer
     End Function
 
-End Class
-
-Friend Class Socks5ProxyClient
-    Inherits ProxyClientBase
-
-    Public Sub New(proxyHost As String, proxyPort As Integer, proxyUserName As String, proxyPassword As String)
-        MyBase.New(proxyHost, proxyPort, proxyUserName, proxyPassword)
-    End Sub
-
-    Protected Overrides Sub OpenTunnel(stream As NetworkStream, destinationHost As String, destinationPort As Integer)
+    Private Sub OpenSocks5Tunnel(stream As NetworkStream, destinationHost As String, destinationPort As Integer)
         ' Offers "no authentication", and "user name and password" as well when a user is given.
-        Dim withLogin As Boolean = Not String.IsNullOrEmpty(ProxyUserName)
+        Dim withLogin As Boolean = Not String.IsNullOrEmpty(_proxyUserName)
         If withLogin Then
             stream.Write(New Byte() {5, 2, 0, 2}, 0, 4)
         Else
@@ -90,8 +82,8 @@ Friend Class Socks5ProxyClient
         End If
         Dim method As Byte = ReadBytes(stream, 2)(1)
         If method = 2 AndAlso withLogin Then
-            Dim user As Byte() = Encoding.UTF8.GetBytes(ProxyUserName)
-            Dim pass As Byte() = Encoding.UTF8.GetBytes(If(ProxyPassword, String.Empty))
+            Dim user As Byte() = Encoding.UTF8.GetBytes(_proxyUserName)
+            Dim pass As Byte() = Encoding.UTF8.GetBytes(If(_proxyPassword, String.Empty))
             Dim login As New MemoryStream()
             login.WriteByte(1)
             login.WriteByte(CByte(user.Length))
@@ -126,20 +118,11 @@ Friend Class Socks5ProxyClient
         End Select
     End Sub
 
-End Class
-
-Friend Class HttpProxyClient
-    Inherits ProxyClientBase
-
-    Public Sub New(proxyHost As String, proxyPort As Integer, proxyUserName As String, proxyPassword As String)
-        MyBase.New(proxyHost, proxyPort, proxyUserName, proxyPassword)
-    End Sub
-
-    Protected Overrides Sub OpenTunnel(stream As NetworkStream, destinationHost As String, destinationPort As Integer)
+    Private Sub OpenHttpTunnel(stream As NetworkStream, destinationHost As String, destinationPort As Integer)
         Dim target As String = destinationHost & ":" & destinationPort
         Dim request As String = "CONNECT " & target & " HTTP/1.1" & vbCrLf & "Host: " & target & vbCrLf
-        If Not String.IsNullOrEmpty(ProxyUserName) Then
-            request &= "Proxy-Authorization: Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes(ProxyUserName & ":" & ProxyPassword)) & vbCrLf
+        If Not String.IsNullOrEmpty(_proxyUserName) Then
+            request &= "Proxy-Authorization: Basic " & Convert.ToBase64String(Encoding.UTF8.GetBytes(_proxyUserName & ":" & _proxyPassword)) & vbCrLf
         End If
         Dim bytes As Byte() = Encoding.ASCII.GetBytes(request & vbCrLf)
         stream.Write(bytes, 0, bytes.Length)
