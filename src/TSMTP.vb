@@ -256,7 +256,7 @@ Public Class TSMTP
 
             RaiseEvent Progress(1, "Authenticating the logon information...")
 
-            If SMTPUser.Length > 0 Then
+            If SMTPUser.Length > 0 OrElse Protocol = SecureProtocol.TLS Then
                 SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
                 data = ReceiveData()
                 If Left(data, 1) <> "2" Then
@@ -266,7 +266,8 @@ Public Class TSMTP
 
                 ' After STARTTLS the SslStream wraps the same network stream, and once it is
                 ' authenticated SendData and ReceiveData go through it. EHLO is repeated because
-                ' the session starts over after the handshake; that reply is read and discarded.
+                ' the session starts over after the handshake; that reply is discarded before a
+                ' login, and without one it is the reply checked below.
                 If Protocol = SecureProtocol.TLS Then
                     SendData("STARTTLS" & Chr(13) & Chr(10))
                     data = ReceiveData()
@@ -280,30 +281,32 @@ Public Class TSMTP
                     _sslStream.AuthenticateAsClient(SMTPServer)
 
                     SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
-                    ReceiveData()
+                    If SMTPUser.Length > 0 Then ReceiveData()
                 End If
 
-                ' AUTH LOGIN prompts with 334 replies, so 3xx is accepted. Each credential is sent
-                ' as base64 of its UTF-8 bytes, e.g. "user" as "dXNlcg==".
-                SendData("AUTH LOGIN" & Chr(13) & Chr(10))
-                data = ReceiveData()
+                If SMTPUser.Length > 0 Then
+                    ' AUTH LOGIN prompts with 334 replies, so 3xx is accepted. Each credential is
+                    ' sent as base64 of its UTF-8 bytes, e.g. "user" as "dXNlcg==".
+                    SendData("AUTH LOGIN" & Chr(13) & Chr(10))
+                    data = ReceiveData()
 
-                If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & data)
-                    Exit Try
+                    If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & data)
+                        Exit Try
 
+                    End If
+
+                    SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPUser)) & Chr(13) & Chr(10))
+                    data = ReceiveData()
+
+                    If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & data)
+                        Exit Try
+
+                    End If
+
+                    SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & Chr(13) & Chr(10))
                 End If
-
-                SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPUser)) & Chr(13) & Chr(10))
-                data = ReceiveData()
-
-                If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & data)
-                    Exit Try
-
-                End If
-
-                SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & Chr(13) & Chr(10))
             Else
                 SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
             End If
@@ -447,7 +450,7 @@ Public Class TSMTP
 
             RaiseEvent Progress(1, "Authenticating the logon information...")
 
-            If SMTPUser.Length > 0 Then
+            If SMTPUser.Length > 0 OrElse Protocol = SecureProtocol.TLS Then
                 SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
                 data = ReceiveData()
                 If Left(data, 1) <> "2" Then
@@ -468,26 +471,28 @@ Public Class TSMTP
                     _sslStream.AuthenticateAsClient(SMTPServer)
 
                     SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
-                    ReceiveData()
+                    If SMTPUser.Length > 0 Then ReceiveData()
                 End If
 
-                SendData("AUTH LOGIN" & Chr(13) & Chr(10))
-                data = ReceiveData()
+                If SMTPUser.Length > 0 Then
+                    SendData("AUTH LOGIN" & Chr(13) & Chr(10))
+                    data = ReceiveData()
 
-                If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & data)
-                    Return False
+                    If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after sent AUTH LOGIN command: " & data)
+                        Return False
+                    End If
+
+                    SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPUser)) & Chr(13) & Chr(10))
+                    data = ReceiveData()
+
+                    If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
+                        RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & data)
+                        Return False
+                    End If
+
+                    SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & Chr(13) & Chr(10))
                 End If
-
-                SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPUser)) & Chr(13) & Chr(10))
-                data = ReceiveData()
-
-                If Left(data, 1) <> "2" AndAlso Left(data, 1) <> "3" Then
-                    RaiseEvent ErrorOccurred("Error occurred after encrypted user name: " & data)
-                    Return False
-                End If
-
-                SendData(Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(SMTPPasswd)) & Chr(13) & Chr(10))
             Else
                 SendData("EHLO " & SMTPServer & Chr(13) & Chr(10))
             End If

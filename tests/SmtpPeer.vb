@@ -2,7 +2,8 @@
 ''' A small SMTP server on 127.0.0.1 for the tests. Each reply, multi-line EHLO replies included,
 ''' goes out in one write, as TSMTP reads one reply per socket read. It offers STARTTLS, or speaks
 ''' TLS from the start, with a certificate for the name localhost only; checks AUTH LOGIN; can
-''' refuse one RCPT address and the first MAIL FROM; records the envelope and the DATA text.
+''' refuse one RCPT address and the first MAIL FROM; records the envelope, the DATA text and
+''' whether it came over TLS.
 ''' </summary>
 Public Class SmtpPeer
     Implements IDisposable
@@ -15,6 +16,7 @@ Public Class SmtpPeer
     Public RefuseFirstMailFrom As Boolean
     Public ReadOnly Envelope As New List(Of String)
     Public Data As String
+    Public DataOverTls As Boolean
     Public Connections As Integer
 
     Private ReadOnly _listener As New TcpListener(IPAddress.Loopback, 0)
@@ -91,6 +93,7 @@ Public Class SmtpPeer
                         text.Append(l).Append(vbCrLf)
                     Loop
                     Data = text.ToString()
+                    DataOverTls = TypeOf s Is SslStream
                     Reply(s, "250 Queued")
                 Case "QUIT"
                     Reply(s, "221 Bye")

@@ -138,6 +138,13 @@ Public Class SmtpTests
             Assert.False(smtp.TestLogon())
             smtp.Disconnect()
             Assert.Contains(Errors, Function(e) e.Contains("535"))
+
+            ' With no user, STARTTLS still runs before the message goes out.
+            smtp.SMTPUser = ""
+            Assert.True(smtp.Connect("localhost", peer.Port))
+            Assert.True(smtp.SendMsg(NewMessage("Hello")))
+            smtp.Disconnect()
+            Assert.True(peer.DataOverTls)
         End Using
     End Sub
 
