@@ -838,6 +838,11 @@ Public Class TSMTP
                     backPic = Mid(.Body, 1, J - 1)
                     .Body = strInnerResources & "cid:TNMSBACKGROUNDPICTURE" & Mid(.Body, J + 1)
                 End If
+                ' A web address stays in the markup, as web img sources do, and is sent as no part.
+                If LCase(backPic) Like "http://*" OrElse LCase(backPic) Like "https://*" Then
+                    .Body = Replace(.Body, "cid:TNMSBACKGROUNDPICTURE", Chr(34) & backPic & Chr(34), 1, 1)
+                    backPic = String.Empty
+                End If
 
                 RaiseEvent Progress(7, "Processing the background sound...")
 
@@ -863,6 +868,10 @@ Public Class TSMTP
                             End If
                         End If
                     End If
+                End If
+                If LCase(backSnd) Like "http://*" OrElse LCase(backSnd) Like "https://*" Then
+                    .Body = Replace(.Body, "cid:TNMSBACKGROUNDSOUND", Chr(34) & backSnd & Chr(34), 1, 1)
+                    backSnd = String.Empty
                 End If
 
 lblNext:

@@ -118,6 +118,13 @@ Public Class SmtpTests
             Assert.DoesNotContain("cid:", m.Body)
             Assert.Equal(Enumerable.Range(0, 17), Steps)
             Assert.Empty(Errors)
+
+            ' A background picture or sound on the web stays a web address in the markup.
+            Dim web As String = "<body background=""http://www.mail.example/back.png""><bgsound src=""https://www.mail.example/tune.wav""></body>"
+            m = NewMessage(web)
+            m.IsBodyHtml = True
+            Assert.True(Send(peer, m))
+            Assert.StartsWith(web, BodyOf(peer.Data))
         End Using
     End Sub
 
