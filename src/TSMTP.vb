@@ -678,9 +678,9 @@ Public Class TSMTP
                 End If
 
                 ' SendTime is sent verbatim when given; otherwise the date is built from the local
-                ' clock.
+                ' clock and its offset from UTC, e.g. "+0100".
                 If .SendTime.Trim.Length = 0 Then
-                    s = s & "Date: " & SelfService.GetEnglishWeekdayName(Weekday(Now, FirstDayOfWeek.Sunday)) & ", " & Now.Day & " " & SelfService.GetEnglishMonthName(Month(Now)) & " " & Year(Now) & " " & Format(Now(), "HH:mm:ss") & Chr(13) & Chr(10)
+                    s = s & "Date: " & SelfService.GetEnglishWeekdayName(Weekday(Now, FirstDayOfWeek.Sunday)) & ", " & Now.Day & " " & SelfService.GetEnglishMonthName(Month(Now)) & " " & Year(Now) & " " & Format(Now(), "HH:mm:ss") & " " & Replace(Format(Now(), "zzz"), ":", "") & Chr(13) & Chr(10)
                 Else
                     s = s & "Date: " & .SendTime & Chr(13) & Chr(10)
                 End If
