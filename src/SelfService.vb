@@ -69,9 +69,8 @@ Module SelfService
         ' Reseeds from the system timer on every call.
         Randomize()
         For i As Integer = 1 To length
-            ' For "abc", Rnd()*2+1 lies in [1,3); CInt gives 1, 2 or 3, the end characters each
-            ' getting half the middle one's share.
-            RndString &= Mid(source, CInt(Rnd() * RndStringLen + 1), 1)
+            ' For "abc", Rnd()*3 lies in [0,3); Int plus 1 gives 1, 2 or 3, each equally likely.
+            RndString &= Mid(source, Int(Rnd() * (RndStringLen + 1)) + 1, 1)
         Next i
 
         Return (RndString)
