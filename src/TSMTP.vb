@@ -153,10 +153,10 @@ Public Class TSMTP
     ''' Logs in and sends QUIT; the socket stays open until Disconnect.
     ''' </summary>
     Function TestLogon() As Boolean
-        Dim md As Boolean
-        md = StartSession()
+        Dim loggedOn As Boolean
+        loggedOn = StartSession()
         QuitSession()
-        Return md
+        Return loggedOn
     End Function
 
     ''' <summary>
@@ -321,9 +321,9 @@ Public Class TSMTP
             End If
 
             ' QUIT is sent whether or not the message went through.
-            Dim md As Boolean = SendMsgOnly(tmm)
+            Dim sent As Boolean = SendMsgOnly(tmm)
             QuitSession()
-            If md Then
+            If sent Then
                 Return True
             End If
 
