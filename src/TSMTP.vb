@@ -517,8 +517,8 @@ Public Class TSMTP
     ''' tmm.Body is altered during the send and set back before returning.
     ''' </summary>
     Private Function SendMsgOnly(tmm As TMailMessage) As Boolean
-        Dim em As String
-        Dim ey As Collection
+        Dim savedBody As String
+        Dim innerResources As Collection
         Dim n As Integer
         Dim backPic As String
         Dim backSnd As String
@@ -528,11 +528,11 @@ Public Class TSMTP
         Dim J As Integer
         Dim strInnerResources As String = String.Empty
 
-        ey = New Collection
+        innerResources = New Collection
         backPic = String.Empty
         backSnd = String.Empty
 
-        em = String.Empty
+        savedBody = String.Empty
 
         Try
             If Protocol = SecureProtocol.SSL Then
@@ -557,10 +557,10 @@ Public Class TSMTP
                 Else
                     .Body = .Body & vbCrLf & vbCrLf & "This message was sent by TALMELIX .NET SMTP Component: For developing the (E)SMTP based eMailing applications in .NET framework." & vbCrLf & "https://www.product.example/smtp-component/"
                 End If
-                ' em keeps the body after truncation and the notice, but before any cid:
+                ' savedBody keeps the body after truncation and the notice, but before any cid:
                 ' rewriting. Both exits write it back, so the caller's message never keeps the
                 ' rewritten markup.
-                em = .Body
+                savedBody = .Body
 
                 ' A non-2xx reply to MAIL FROM triggers one full reconnect and re-login, then a retry.
                 ' n reaching 2 means the retry failed too, and the send is abandoned.
@@ -791,7 +791,7 @@ Public Class TSMTP
                                     ' The quoted value must be an absolute path or file URI. The
                                     ' Uri constructor throws on a relative one, and the catch
                                     ' below then fails the whole send.
-                                    ey.Add(New IO.FileInfo(New System.Uri(Mid(.Body, 1, J - 1)).LocalPath))
+                                    innerResources.Add(New IO.FileInfo(New System.Uri(Mid(.Body, 1, J - 1)).LocalPath))
                                     .Body = Mid(.Body, J + 1)
 
                                     I = I + 1
@@ -893,20 +893,20 @@ lblNext:
 
                 RaiseEvent Progress(9, "Sending the inner resources...")
 
-                For n = 1 To ey.Count
+                For n = 1 To innerResources.Count
 
                     SendData(Chr(13) & Chr(10))
                     SendData("--====000TALMELIX.eMail.SMTP.Separator====" & Chr(13) & Chr(10))
-                    SendData("Content-Type: application/octet-stream; name=" & Chr(34) & DirectCast(ey(n), IO.FileInfo).Name & Chr(34) & Chr(13) & Chr(10))
+                    SendData("Content-Type: application/octet-stream; name=" & Chr(34) & DirectCast(innerResources(n), IO.FileInfo).Name & Chr(34) & Chr(13) & Chr(10))
 
-                    SendData("Content-Disposition: inline; filename=" & Chr(34) & DirectCast(ey(n), IO.FileInfo).Name & Chr(34) & Chr(13) & Chr(10))
+                    SendData("Content-Disposition: inline; filename=" & Chr(34) & DirectCast(innerResources(n), IO.FileInfo).Name & Chr(34) & Chr(13) & Chr(10))
 
                     SendData("Content-Transfer-Encoding: base64" & Chr(13) & Chr(10))
                     ' n - 1 recovers the zero-based index used when the img src was rewritten.
                     SendData("Content-ID: <TNMSINNERRESOURCES" & Format(n - 1, "00") & ">" & Chr(13) & Chr(10))
                     SendData(Chr(13) & Chr(10))
 
-                    SendData(Convert.ToBase64String(System.IO.File.ReadAllBytes(DirectCast(ey(n), IO.FileInfo).FullName), Base64FormattingOptions.InsertLineBreaks))
+                    SendData(Convert.ToBase64String(System.IO.File.ReadAllBytes(DirectCast(innerResources(n), IO.FileInfo).FullName), Base64FormattingOptions.InsertLineBreaks))
                     SendData(Chr(13) & Chr(10))
                 Next
 
@@ -979,11 +979,11 @@ lblNext:
             GoTo lblError
         End Try
 
-        tmm.Body = em
+        tmm.Body = savedBody
         Return True
 
 lblError:
-        tmm.Body = em
+        tmm.Body = savedBody
 
         Return False
     End Function
