@@ -593,8 +593,8 @@ Public Class TSMTP
 
             With tmm
                 ' A single refused recipient aborts the whole message before DATA.
-                For Each ae As Net.Mail.MailAddress In .To
-                    SendData("RCPT TO: <" & ae.Address & ">" & Chr(13) & Chr(10))
+                For Each address As Net.Mail.MailAddress In .To
+                    SendData("RCPT TO: <" & address.Address & ">" & Chr(13) & Chr(10))
                     data = ReceiveData()
                     If Left(data, 1) <> "2" Then
                         RaiseEvent ErrorOccurred("Error occurred when sending RCPT TO (To) command: " & data)
@@ -603,8 +603,8 @@ Public Class TSMTP
                     End If
                 Next
 
-                For Each af As Net.Mail.MailAddress In .CC
-                    SendData("RCPT TO: <" & af.Address & ">" & Chr(13) & Chr(10))
+                For Each address As Net.Mail.MailAddress In .CC
+                    SendData("RCPT TO: <" & address.Address & ">" & Chr(13) & Chr(10))
                     data = ReceiveData()
                     If Left(data, 1) <> "2" Then
                         RaiseEvent ErrorOccurred("Error occurred when sending RCPT TO (CC) command: " & data)
@@ -614,8 +614,8 @@ Public Class TSMTP
 
                 ' Bcc addresses are given only as envelope recipients and are never written into
                 ' the headers, which keeps them hidden from the other recipients.
-                For Each ag As Net.Mail.MailAddress In .Bcc
-                    SendData("RCPT TO: <" & ag.Address & ">" & Chr(13) & Chr(10))
+                For Each address As Net.Mail.MailAddress In .Bcc
+                    SendData("RCPT TO: <" & address.Address & ">" & Chr(13) & Chr(10))
                     data = ReceiveData()
                     If Left(data, 1) <> "2" Then
                         RaiseEvent ErrorOccurred("Error occurred when sending RCPT TO (BCC) command: " & data)
@@ -653,8 +653,8 @@ Public Class TSMTP
 
                 If .To.Count > 0 Then
                     s = s & "To: "
-                    For Each af As Net.Mail.MailAddress In .To
-                        s = s & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(af.DisplayName.Trim.Length < 1, af.User, af.DisplayName).ToString)) & "?=" & Chr(34) & " <" & af.Address & ">, "
+                    For Each address As Net.Mail.MailAddress In .To
+                        s = s & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(address.DisplayName.Trim.Length < 1, address.User, address.DisplayName).ToString)) & "?=" & Chr(34) & " <" & address.Address & ">, "
                     Next
 
                     ' Drops the trailing ", " left after the last address.
@@ -668,8 +668,8 @@ Public Class TSMTP
                 s = ""
                 If .CC.Count > 0 Then
                     s = s & "Cc: "
-                    For Each af As Net.Mail.MailAddress In .CC
-                        s = s & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(af.DisplayName.Trim.Length < 1, af.User, af.DisplayName).ToString)) & "?=" & Chr(34) & " <" & af.Address & ">, "
+                    For Each address As Net.Mail.MailAddress In .CC
+                        s = s & Chr(34) & "=?UTF-8?B?" & Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(IIf(address.DisplayName.Trim.Length < 1, address.User, address.DisplayName).ToString)) & "?=" & Chr(34) & " <" & address.Address & ">, "
                     Next
 
                     s = Left(s, s.Length - 2) & Chr(13) & Chr(10)
