@@ -776,7 +776,7 @@ Public Class TSMTP
 
                             ' Only a double-quoted src value is rewritten. If no quote follows,
                             ' the loop stops and the rest of the body is put back unchanged.
-                            J = InStr(1, .Body, "" + Chr(34) + "", vbBinaryCompare)
+                            J = InStr(1, .Body, Chr(34), vbBinaryCompare)
                             If J < 1 Then
                                 Exit While
                             Else
@@ -812,7 +812,7 @@ Public Class TSMTP
                 ' Only the first background attribute is replaced. The quoted form takes the path
                 ' up to the closing quote. The unquoted form ends it at the first space or ">",
                 ' whichever comes first.
-                J = InStr(1, LCase(.Body), "background=" & Chr(34) & "", vbBinaryCompare)
+                J = InStr(1, LCase(.Body), "background=" & Chr(34), vbBinaryCompare)
                 If J < 1 Then
                     J = InStr(1, LCase(.Body), "background=", vbBinaryCompare)
                     If J >= 1 Then
