@@ -64,16 +64,15 @@ Module SelfService
         End If
 
         Dim RndString As String = String.Empty
-        Dim RndStringLen As Integer = source.Length - 1
 
         ' Reseeds from the system timer on every call.
         Randomize()
         For i As Integer = 1 To length
             ' For "abc", Rnd()*3 lies in [0,3); Int plus 1 gives 1, 2 or 3, each equally likely.
-            RndString &= Mid(source, Int(Rnd() * (RndStringLen + 1)) + 1, 1)
+            RndString &= Mid(source, Int(Rnd() * source.Length) + 1, 1)
         Next i
 
-        Return (RndString)
+        Return RndString
     End Function
 #End Region
 
